@@ -2,8 +2,6 @@
 ' whose key is the ctl query value (none: the view control) into its container panel. Administrators get the
 ' module's export at ?ctl=Export, wrapped in <content type="..." version="...">, and a POST of that XML to
 ' ?ctl=Import hands the inner content to the business controller class's ImportModule.
-Imports DotNetNuke.Entities.Modules
-
 Namespace Framework
 
     Public Class DefaultPage
@@ -21,7 +19,7 @@ Namespace Framework
             If key = "Export" OrElse key = "Import" Then
                 Dim user As New Entities.Users.UserInfo(Request.Cookies("user"))
                 If Not user.IsInRole("Administrators") AndAlso Not user.IsSuperUser Then Response.Redirect(Request.Path, True)
-                Dim controller As IPortable = Activator.CreateInstance(Type.GetType(manifest.SelectSingleNode("//businessControllerClass").InnerText, True))
+                Dim controller As Entities.Modules.IPortable = Activator.CreateInstance(Type.GetType(manifest.SelectSingleNode("//businessControllerClass").InnerText, True))
                 Response.ContentType = "text/xml"
                 If key = "Export" Then
                     Response.Write("<content type=""" & package.GetAttribute("name") & """ version=""" & package.GetAttribute("version") & """>" & controller.ExportModule(-1) & "</content>")
