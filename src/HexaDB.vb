@@ -35,11 +35,14 @@ Public Class HexaDB
 
         'Open connection & execute update query + Close connection
         cmdSQL.Connection.Open()
-        intReturn = cmdSQL.ExecuteNonQuery()
-        cmdSQL.Connection.Close()
+        Try
+            intReturn = cmdSQL.ExecuteNonQuery()
+        Finally
+            cmdSQL.Connection.Close()
 
-        'Close up shop
-        cmdSQL.Dispose()
+            'Close up shop
+            cmdSQL.Dispose()
+        End Try
 
         Return intReturn
     End Function
@@ -70,9 +73,12 @@ Public Class HexaDB
         Next
 
         cmdSQL.Connection.Open()
-        intReturn = cmdSQL.ExecuteNonQuery()
-        cmdSQL.Connection.Close()
-        cmdSQL.Dispose()
+        Try
+            intReturn = cmdSQL.ExecuteNonQuery()
+        Finally
+            cmdSQL.Connection.Close()
+            cmdSQL.Dispose()
+        End Try
 
         Return intReturn
     End Function

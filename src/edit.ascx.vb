@@ -111,7 +111,7 @@ Partial Public Class Edit
 
     Protected Sub countryGridView_RowDataBound(ByVal sender As Object, ByVal e As GridViewRowEventArgs)
         If e.Row.RowType = DataControlRowType.DataRow Then
-            DirectCast(e.Row.FindControl("btnDelete"), WebControl).Attributes.Add("onclick", "javascript:return confirm('Are you sure you want to remove this country: " & DataBinder.Eval(e.Row.DataItem, "countryNAME") & "?');")
+            DirectCast(e.Row.FindControl("btnDelete"), WebControl).Attributes.Add("onclick", "javascript:return confirm('Are you sure you want to remove this country: " & HttpUtility.JavaScriptStringEncode(CStr(DataBinder.Eval(e.Row.DataItem, "countryNAME"))) & "?');")
         End If
     End Sub
 

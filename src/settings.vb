@@ -12,8 +12,9 @@ Public Class IPCountryRedirectionVBModuleBase
     Public ReadOnly Property ItemId() As Integer
         Get
             Dim _itemId As String = Request.QueryString("tid")
-            If Not _itemId Is Nothing Then
-                Return Convert.ToInt32(_itemId)
+            Dim _id As Integer
+            If Not _itemId Is Nothing AndAlso Integer.TryParse(_itemId, _id) Then
+                Return _id
             Else
                 Return -1
             End If

@@ -23,8 +23,9 @@ Partial Public Class View
         Dim ds As DataSet = New DataSet
         Dim dsTest As DataSet = New DataSet
 
+        ' X-Forwarded-For counts only from a proxy on this machine, and its last address is the one that proxy saw
         If Not Request.ServerVariables("HTTP_X_FORWARDED_FOR") Is Nothing Then
-            If Request.ServerVariables("HTTP_X_FORWARDED_FOR").Trim = "" Then
+            If Request.ServerVariables("HTTP_X_FORWARDED_FOR").Trim = "" OrElse Not System.Net.IPAddress.IsLoopback(System.Net.IPAddress.Parse(Request.ServerVariables("REMOTE_ADDR"))) Then
                 reverseDNSLookup = 0
             Else
                 reverseDNSLookup = 1
@@ -33,7 +34,7 @@ Partial Public Class View
             reverseDNSLookup = 0
         End If
 
-        strIP = CStr(IIf(reverseDNSLookup <> 0, Request.ServerVariables("HTTP_X_FORWARDED_FOR"), Request.ServerVariables("REMOTE_ADDR")))
+        strIP = CStr(IIf(reverseDNSLookup <> 0, Trim(Mid(Request.ServerVariables("HTTP_X_FORWARDED_FOR"), InStrRev(Request.ServerVariables("HTTP_X_FORWARDED_FOR"), ",") + 1)), Request.ServerVariables("REMOTE_ADDR")))
 
         Try
             If Not UserInfo.IsInRole("Administrators") AndAlso UserInfo.IsSuperUser = False Then

@@ -61,6 +61,7 @@ Public Class ModuleTests
         Dim redirected = Fetch("", Nothing, "8.8.8.8")
         Assert.Equal(HttpStatusCode.Found, redirected.Status)
         Assert.Equal("http://us.example/", redirected.Location)
+        Assert.Equal("http://us.example/", Fetch("", Nothing, "130.0.0.1, 8.8.8.8").Location)
         Dim page As String = Fetch("", "user", "130.0.0.1").Body
         Assert.Contains("<h1>Home</h1>", page)
         Assert.DoesNotContain("ContainerPanel", page)
