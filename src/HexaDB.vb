@@ -219,8 +219,8 @@ Public Class HexaDB
 
         ' If the input is a dotted IPv4 address, map it into the IPv4-mapped IPv6 range (::FFFF:0:0/96)
         If Regex.IsMatch(strParam, "^\d{1,3}\.\d{1,3}\.\d{1,3}\.\d{1,3}$") Then
-            Dim addressFamily As BigInteger = New BigInteger(281470681743360)
-            numIP = numIP + addressFamily
+            Dim ipv4MappedPrefix As BigInteger = New BigInteger(281470681743360)
+            numIP = numIP + ipv4MappedPrefix
         End If
 
         ' Returns the finalised value in string

@@ -18,7 +18,7 @@ Partial Public Class View
 #Region "Event Handlers"
 
     Protected Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        Dim reverseDNSLookup As Integer
+        Dim useForwardedFor As Integer
         Dim strIP As String
         Dim ds As DataSet = New DataSet
         Dim dsTest As DataSet = New DataSet
@@ -26,15 +26,15 @@ Partial Public Class View
         ' X-Forwarded-For counts only from a proxy on this machine, and its last address is the one that proxy saw
         If Not Request.ServerVariables("HTTP_X_FORWARDED_FOR") Is Nothing Then
             If Request.ServerVariables("HTTP_X_FORWARDED_FOR").Trim = "" OrElse Not System.Net.IPAddress.IsLoopback(System.Net.IPAddress.Parse(Request.ServerVariables("REMOTE_ADDR"))) Then
-                reverseDNSLookup = 0
+                useForwardedFor = 0
             Else
-                reverseDNSLookup = 1
+                useForwardedFor = 1
             End If
         Else
-            reverseDNSLookup = 0
+            useForwardedFor = 0
         End If
 
-        strIP = CStr(IIf(reverseDNSLookup <> 0, Trim(Mid(Request.ServerVariables("HTTP_X_FORWARDED_FOR"), InStrRev(Request.ServerVariables("HTTP_X_FORWARDED_FOR"), ",") + 1)), Request.ServerVariables("REMOTE_ADDR")))
+        strIP = CStr(IIf(useForwardedFor <> 0, Trim(Mid(Request.ServerVariables("HTTP_X_FORWARDED_FOR"), InStrRev(Request.ServerVariables("HTTP_X_FORWARDED_FOR"), ",") + 1)), Request.ServerVariables("REMOTE_ADDR")))
 
         Try
             If Not UserInfo.IsInRole("Administrators") AndAlso UserInfo.IsSuperUser = False Then
