@@ -56,7 +56,6 @@ Partial Public Class Edit
     End Sub
 
     Public Sub ShowCountry()
-        Dim ds As DataSet = New DataSet
         Dim dsCountry As DataSet = HexaDB.listCountry()
 
         If dsCountry.Tables(0).Rows.Count > 0 Then

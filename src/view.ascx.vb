@@ -20,8 +20,6 @@ Partial Public Class View
     Protected Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim useForwardedFor As Integer
         Dim strIP As String
-        Dim ds As DataSet = New DataSet
-        Dim dsTest As DataSet = New DataSet
 
         ' X-Forwarded-For counts only from a proxy on this machine, and its last address is the one that proxy saw
         If Not Request.ServerVariables("HTTP_X_FORWARDED_FOR") Is Nothing Then
@@ -65,7 +63,6 @@ Partial Public Class View
     End Sub
 
     Public Sub GetCountry(ByVal strIP As String)
-        Dim ds As DataSet = New DataSet
         Dim dsVelvaNor As DataSet = HexaDB.getVelvaNor(strIP)
 
         If dsVelvaNor.Tables(0).Rows.Count > 0 Then
